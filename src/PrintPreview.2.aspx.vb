@@ -443,7 +443,7 @@ Partial Class Assessment_PrintPreview
                     layouttxt.AppendLine("</tr>")
                 End If
 
-                If SurgeryTotalAnes <> 0 Then
+                If SurgeryTotalTheatre <> 0 Then
                     layouttxt.AppendLine("    <tr>")
                     layouttxt.AppendLine("   <td style='width:49%;' >  Theatre Charges </td>")
                     layouttxt.AppendLine("<td align='right' ><b>" & Format(Val(SurgeryTotalTheatre), "0.00") & "</b> </td>")

@@ -251,7 +251,7 @@ Partial Public Class Assessment_PrintPreview
             ' On any failure the print area is left unset and the user sees only a generic
             ' message. The details go to the log.
             objGenFunction.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
-            objGenFunction.RunScript(Me, "ShowError('Error','Something Wrong Happens ')", True)
+            RunScript("ShowError('Error','Something Wrong Happens ')", True)
         End Try
     End Sub
 

@@ -34,7 +34,7 @@ Partial Class Assessment_PrintPreview
             decimalCount = Convert.ToDecimal(objDTOHosp.HospitalDecimal)
             objGenFun.CheckSession()
             ' The close button is hidden on this preview.
-            objGenFun.RunScript(Me, "$('#imgbtnclose').hide();", True)
+            RunScript("$('#imgbtnclose').hide();", True)
             ' The template is read from the html folder under the site root. The whole file is
             ' HTML-decoded before any placeholder is replaced.
             Dim sPath As String = Server.MapPath("~") + "\html\"
@@ -436,7 +436,7 @@ Partial Class Assessment_PrintPreview
             ' generic error. PrintAreaDiv is shown only after every step above has succeeded.
             objGenFun.AddToLogFile("Method : " & Reflection.MethodInfo.GetCurrentMethod.Name _
                                     & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
-            objGenFun.RunScript(Me, "ShowError('Error','Something Wrong Happens ')", True)
+            RunScript("ShowError('Error','Something Wrong Happens ')", True)
         End Try
     End Sub
 

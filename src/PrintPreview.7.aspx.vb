@@ -24,7 +24,7 @@ Partial Public Class Assessment_PrintPreview
             hospitalDto = hospitalBll.Retrieve(criteria).ElementAtOrDefault(0)
             decimalCount = Convert.ToDecimal(hospitalDto.HospitalDecimal)
             gfun.CheckSession()
-            gfun.RunScript(CType(Me, Control), "$('#imgbtnclose').hide();", True)
+            RunScript("$('#imgbtnclose').hide();", True)
             Dim LocalPath As String = Server.MapPath("~") + "\html\"
             Dim fi As New FileInfo(LocalPath + "AssessmentAproxCalcBill.html")
             Dim r As StreamReader = fi.OpenText()
@@ -250,7 +250,7 @@ Partial Public Class Assessment_PrintPreview
             ' Every failure is logged with the request URL, and the user gets only a generic
             ' message.
             gfun.AddToLogFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + Ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl, Ex, "", "")
-            gfun.RunScript(Page, "ShowError('Error','Something Wrong Happens ')", True)
+            RunScript("ShowError('Error','Something Wrong Happens ')", True)
         End Try
     End Sub
 

@@ -114,7 +114,7 @@ Partial Class Assessment_PrintPreview
             PrintAreaDiv.Visible = True
         Catch ex As Exception
             oFunction.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex)
-            oFunction.RunScript(Me, "ShowError('Error','Something Wrong Happens ')", True)
+            RunScript("ShowError('Error','Something Wrong Happens ')", True)
         End Try
     End Sub
 
@@ -188,7 +188,7 @@ Partial Class Assessment_PrintPreview
             PrintAreaDiv.Visible = True
         Catch ex As Exception
             oFunction.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex)
-            oFunction.RunScript(Me, "ShowError('Error','Something Wrong Happens ')", True)
+            RunScript("ShowError('Error','Something Wrong Happens ')", True)
         End Try
     End Sub
 #End Region
@@ -258,7 +258,7 @@ Partial Class Assessment_PrintPreview
                 End If
                 lstrTemplate = lstrTemplate.Replace("[Admndate]", strAdmDate)
                 lstrTemplate = lstrTemplate.Replace("[AssessmentAmount]", Format(Convert.ToDouble(PAssDto.ESTAMOUNT), "0.00"))
-                lstrTemplate = lstrTemplate.Replace("[AmountWords]", PAssBO.NumberToWords(PAssDto.ESTAMOUNT))
+                lstrTemplate = lstrTemplate.Replace("[AmountWords]", NumberToWords(PAssDto.ESTAMOUNT))
                 lstrTemplate = lstrTemplate.Replace("[CurentDate]", DateTime.Now.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture))
 
             End If
@@ -266,7 +266,7 @@ Partial Class Assessment_PrintPreview
             PrintAreaDiv.Visible = True
         Catch ex As Exception
             oFunction.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex)
-            oFunction.RunScript(Me, "ShowError('Error','Something Wrong Happens ')", True)
+            RunScript("ShowError('Error','Something Wrong Happens ')", True)
         End Try
     End Sub
 #End Region

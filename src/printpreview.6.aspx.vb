@@ -21,7 +21,7 @@ Partial Class Assessment_PrintPreview
         Try
             nfunction.CheckSession()
             ' sets display style none 
-            nfunction.RunScript(Me, "$('#imgbtnclose').hide();", True)
+            RunScript("$('#imgbtnclose').hide();", True)
             ' The template is read from the "html" folder under the application root, so the file
             ' must be deployed there next to the page.
             Dim mappath = Server.MapPath("~") + "\html\"
@@ -157,7 +157,7 @@ Partial Class Assessment_PrintPreview
             ' gives a net of 91, printed as "91.00".
             Dim _disacmount, _netamnount As Integer
             Dim sScheme As String
-            dtDetail = PatientAssessmentBll.GetApproximateCalculationDetailDataView(pipdno)
+            dtDetail = PatientAssessmentBll.GetApproxCalculationDetailDataView(pipdno)
 
             Dim strResultTable As New System.Text.StringBuilder
             If dtDetail.Rows.Count > 0 Then
@@ -466,7 +466,7 @@ Partial Class Assessment_PrintPreview
             ' The log entry records the method name, the exception message and the raw request
             ' URL. The error details are not shown to the user.
             nfunction.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
-            nfunction.RunScript(Me, "ShowError('Error','Something Wrong Happens ')", True)
+            RunScript("ShowError('Error','Something Wrong Happens ')", True)
         End Try
     End Sub
 
