@@ -49,7 +49,7 @@ CONF
     stop
     apache2 -f "$CONF" -k start
     for _ in $(seq 120); do
-        curl -s -o /dev/null "http://127.0.0.1:$PORT/SignIn.axd" && return 0
+        curl -sf -o /dev/null "http://127.0.0.1:$PORT/SignIn.axd" && return 0
         sleep 1
     done
     echo "the site did not answer on port $PORT" >&2

@@ -110,7 +110,7 @@ Partial Public Class Assessment_PrintPreview
             Else
                 _FileData = _FileData.Replace("[Relation]", HtmlText(dtPatDetails.Rows(0).Item("KinRelation").ToString))
             End If
-            _FileData = _FileData.Replace("[RegDate]", IIf(IsDBNull(dtPatDetails.Rows(0).Item("PTD_DATE")), "", CDate(dtPatDetails.Rows(0).Item("PTD_DATE")).ToString("dd/MM/yyyy", CultureInfo.InvariantCulture)))
+            _FileData = _FileData.Replace("[RegDate]", If(IsDBNull(dtPatDetails.Rows(0).Item("PTD_DATE")), "", CDate(dtPatDetails.Rows(0).Item("PTD_DATE")).ToString("dd/MM/yyyy", CultureInfo.InvariantCulture)))
             ' hh is the 12-hour clock, so tt is needed to tell AM from PM.
             _FileData = _FileData.Replace("[PrintDate]", DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture))
             _FileData = _FileData.Replace("[UserName]", HtmlText(StrConv(CStr(Session("UserName")), VbStrConv.ProperCase)))
