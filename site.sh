@@ -2,9 +2,11 @@
 # Builds the page and serves it under Apache with mod_mono on 127.0.0.1:$PORT (default 8080).
 #   ./site.sh start   build, copy the site to $SITE_DIR/www, create its database when missing, start Apache
 #   ./site.sh stop    stop Apache
-#   ./site.sh test    start, run the tests in tests/, stop
+#   ./site.sh test    start a site of its own on port 8081 with a new database, run the tests in tests/, stop
 set -euo pipefail
 cd "$(dirname "$0")"
+# The tests get a site of their own, with a new database, beside a site that may be running.
+[ "${1:-}" = test ] && PORT=${PORT:-8081} && SITE_DIR=${SITE_DIR:-/var/tmp/assessment-site-test}
 PORT=${PORT:-8080}
 SITE_DIR=${SITE_DIR:-/var/tmp/assessment-site}
 WWW=$SITE_DIR/www
@@ -65,6 +67,7 @@ case "${1:-}" in
     start) start ;;
     stop) stop ;;
     test)
+        rm -f "$WWW/App_Data/CAS.db"
         start
         trap stop EXIT
         SITE_URL="http://127.0.0.1:$PORT" SITE_DB="$WWW/App_Data/CAS.db" dotnet test tests/Tests.vbproj -nologo
