@@ -34,10 +34,11 @@ ErrorLog $SITE_DIR/apache/error.log
 User www-data
 Group www-data
 DocumentRoot $WWW
-MonoServerPath default /usr/bin/mod-mono-server4
-MonoApplications default "/:$WWW"
-MonoSetEnv default MONO_IOMAP=all
+MonoServerPath site$PORT /usr/bin/mod-mono-server4
+MonoApplications site$PORT "/:$WWW"
+MonoSetEnv site$PORT MONO_IOMAP=all
 <Location />
+  MonoSetServerAlias site$PORT
   SetHandler mono
 </Location>
 Alias /javascript /usr/share/javascript
