@@ -62,6 +62,8 @@ CONF
 stop() {
     [ -f "$SITE_DIR/apache/httpd.pid" ] && apache2 -f "$CONF" -k stop || true
     while [ -f "$SITE_DIR/apache/httpd.pid" ] && kill -0 "$(cat "$SITE_DIR/apache/httpd.pid")" 2>/dev/null; do sleep 1; done
+    # mod_mono leaves its Mono server running; it would serve the next start.
+    pkill -f "mod_mono_server_site$PORT( |$)" || true
 }
 
 case "${1:-}" in

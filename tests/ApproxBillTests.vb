@@ -65,6 +65,18 @@ Public Class ApproxBillTests
     End Sub
 
     <Fact>
+    Public Sub ABillOfAdvancesAloneShowsTheErrorAndLogsIt()
+        Dim branch As New Branch
+        branch.Db("INSERT INTO IP_BILL_DETAIL (IP_NO, PC_DESCRIPTION, BMD_DATE, ITN_AMOUNT) VALUES (@k, 'IP Advance Receipt Details', '2026-12-10', 5000);")
+        Dim html As String = branch.Html("Page=APROXBILPRINT&type=summary&Slno=" & branch.Code)
+        Assert.Contains("ShowError('Error','Something Wrong Happens ')", html)
+        Assert.Contains("<div id=""PrintAreaDiv""></div>", html)
+        Dim log As String = IO.File.ReadAllText(IO.Path.Combine(IO.Path.GetDirectoryName(Environment.GetEnvironmentVariable("SITE_DB")), "ErrorLog.txt"))
+        Assert.Contains("Method : LoadApproxBillSummary , Exception: ", log)
+        Assert.Contains("Slno=" & branch.Code, log)
+    End Sub
+
+    <Fact>
     Public Sub UnknownTypePrintsNothing()
         Dim branch As Branch = WithBill(654)
         Assert.Contains("<div id=""PrintAreaDiv""></div>", branch.Html("Page=APROXBILPRINT&type=Detailed&Slno=" & branch.Code))
