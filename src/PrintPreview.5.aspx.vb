@@ -90,7 +90,7 @@ Partial Class Assessment_PrintPreview
                 str = str.Replace("[User]", If(IsDBNull(dtIpDetails.Rows(0)("usc_name")), "", Server.HtmlEncode(Convert.ToString(dtIpDetails.Rows(0)("usc_name")))))
                 ' With no discount, the template's discount block is hidden through
                 ' [discountstyle] and the [Discount] token is left in place.
-                If dtIpDetails.Rows(0)("IPN_DISCOUNT") > 0 Then
+                If Not IsDBNull(dtIpDetails.Rows(0)("IPN_DISCOUNT")) AndAlso dtIpDetails.Rows(0)("IPN_DISCOUNT") > 0 Then
                     str = str.Replace("[Discount]", If(IsDBNull(dtIpDetails.Rows(0)("IPN_DISCOUNT")), "", FormatNumber(dtIpDetails.Rows(0)("IPN_DISCOUNT"), Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.True)))
                 Else
                     str = str.Replace("[discountstyle]", "display:none;")
@@ -113,7 +113,7 @@ Partial Class Assessment_PrintPreview
                     str = str.Replace("[PtType]", If(IsDBNull(dtIpPatientDetails.Rows(0)("PTC_DESC")), "", Server.HtmlEncode(Convert.ToString(dtIpPatientDetails.Rows(0)("PTC_DESC")))))
                     ' A "Y" in IPC_MLC appends -MLC to whatever the template places before the
                     ' [mlc] token.
-                    If dtIpPatientDetails.Rows(0)("IPC_MLC") = "Y" Then
+                    If Convert.ToString(dtIpPatientDetails.Rows(0)("IPC_MLC")) = "Y" Then
                         str = str.Replace("[mlc]", "-MLC")
                     Else
                         str = str.Replace("[mlc]", "")
@@ -156,7 +156,7 @@ Partial Class Assessment_PrintPreview
                 ' The discount column exists only when the header discount is above zero. The same
                 ' test drives the header cell, the colspan of 6 or 5 and each row's discount cell,
                 ' so change all of them together.
-                If dtIpDetails.Rows(0)("IPN_DISCOUNT") > 0 Then
+                If Not IsDBNull(dtIpDetails.Rows(0)("IPN_DISCOUNT")) AndAlso dtIpDetails.Rows(0)("IPN_DISCOUNT") > 0 Then
                     builder.Append("<th style='text-align:right;'>Discount")
                     builder.Append("</th>")
                 End If
@@ -168,14 +168,14 @@ Partial Class Assessment_PrintPreview
 
                 ' Advance receipts and refunds are kept out of the charges table and listed in
                 ' their own table below. Rows sort by date, then ORDERNO, then category.
-                Dim sqldtViewServices As New DataView(datatable.Select("PC_DESCRIPTION <>'IP Advance Receipt Details' and PC_DESCRIPTION <>'IP Advance Refund Details'", "BMD_DATE ASC,ORDERNO ASC,PC_DESCRIPTION ASC").CopyToDataTable())
+                Dim sqldtViewServices As New DataView(datatable, "PC_DESCRIPTION <>'IP Advance Receipt Details' and PC_DESCRIPTION <>'IP Advance Refund Details'", "BMD_DATE ASC,ORDERNO ASC,PC_DESCRIPTION ASC", DataViewRowState.CurrentRows)
                 ' The distinct category list keeps first-seen order from the sorted view. A
                 ' category therefore appears where its earliest dated row falls.
                 Dim dtDiffCategory = sqldtViewServices.ToTable(True, "PC_DESCRIPTION")
 
 
                 For Each sRow As DataRow In dtDiffCategory.Rows
-                    If dtIpDetails.Rows(0)("IPN_DISCOUNT") > 0 Then
+                    If Not IsDBNull(dtIpDetails.Rows(0)("IPN_DISCOUNT")) AndAlso dtIpDetails.Rows(0)("IPN_DISCOUNT") > 0 Then
                         builder.Append("<td colspan='6'><div style='float: left;margin-left:2%;'><b>")
                     Else
                         builder.Append("<td colspan='5'><div style='float: left;margin-left:2%;'><b>")
@@ -188,7 +188,7 @@ Partial Class Assessment_PrintPreview
                     ' example, Doctor's Fee becomes 'Doctor''s Fee'.
                     Dim Amtsum = datatable.Compute("Sum(ITN_AMOUNT)", "PC_DESCRIPTION='" & sRow("PC_DESCRIPTION").ToString().Replace("'", "''") & "'")
                     Dim Dissum = datatable.Compute("Sum(ITN_DISAMOUNT)", "PC_DESCRIPTION='" & sRow("PC_DESCRIPTION").ToString().Replace("'", "''") & "'")
-                    Dim TotalAmount As Double
+                    Dim TotalAmount As Double = 0
 
                     ' The category total is the sum of amounts minus the sum of discounts, e.g.
                     ' 1500 - 100 = 1400. If no row has a discount, the amount sum alone is used.
@@ -233,11 +233,8 @@ Partial Class Assessment_PrintPreview
                         Dim iquantity As Double = 0
                         Dim iRate As Double = 0
                         Dim iAmt As Double = 0
-                        ' iDisAmt and iNetAmt are Integer, so each assignment rounds to a whole
-                        ' unit, half to even. Gross 250.75 with discount 10.5 stores 10, and the
-                        ' net 240.75 stores 241, printed as 241.00 at two places.
-                        Dim iDisAmt As Integer = 0
-                        Dim iNetAmt As Integer = 0
+                        Dim iDisAmt As Double = 0
+                        Dim iNetAmt As Double = 0
 
                         If Not IsDBNull(sdtRowCat("QTY")) Then
                             iquantity = sdtRowCat("QTY")
@@ -264,7 +261,7 @@ Partial Class Assessment_PrintPreview
                         If Not IsDBNull(sdtRowCat("ITN_DISAMOUNT")) Then
                             iDisAmt = sdtRowCat("ITN_DISAMOUNT")
                         End If
-                        If dtIpDetails.Rows(0)("IPN_DISCOUNT") > 0 Then
+                        If Not IsDBNull(dtIpDetails.Rows(0)("IPN_DISCOUNT")) AndAlso dtIpDetails.Rows(0)("IPN_DISCOUNT") > 0 Then
                             builder.Append("<td style='text-align: right;font-weight: lighter;width: 10%;'>")
                             builder.Append(FormatNumber(iDisAmt, Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.True))
                             builder.Append("</td>")
@@ -305,7 +302,7 @@ Partial Class Assessment_PrintPreview
                     builder.Append("</th>")
                     builder.Append("<th style='text-align:right;'>Gross Amount")
                     builder.Append("</th>")
-                    If dtIpDetails.Rows(0)("IPN_DISCOUNT") > 0 Then
+                    If Not IsDBNull(dtIpDetails.Rows(0)("IPN_DISCOUNT")) AndAlso dtIpDetails.Rows(0)("IPN_DISCOUNT") > 0 Then
                         builder.Append("<th style='text-align:right;'>Discount")
                         builder.Append("</th>")
                     End If
@@ -318,7 +315,7 @@ Partial Class Assessment_PrintPreview
                     Dim sqldtViewcustomer As New DataView(datatable.Select("PC_DESCRIPTION ='IP Advance Receipt Details' or PC_DESCRIPTION ='IP Advance Refund Details'", "BMD_DATE ASC,ORDERNO ASC,PC_DESCRIPTION ASC").CopyToDataTable())
                     Dim dtDiffCustomer = sqldtViewcustomer.ToTable(True, "PC_DESCRIPTION")
                     For Each sRowCust As DataRow In dtDiffCustomer.Rows
-                        If dtIpDetails.Rows(0)("IPN_DISCOUNT") > 0 Then
+                        If Not IsDBNull(dtIpDetails.Rows(0)("IPN_DISCOUNT")) AndAlso dtIpDetails.Rows(0)("IPN_DISCOUNT") > 0 Then
                             builder.Append("<td colspan='6'><div style='float: left;margin-left:2%;'><b>")
                         Else
                             builder.Append("<td colspan='5'><div style='float: left;margin-left:2%;'><b>")
@@ -327,7 +324,7 @@ Partial Class Assessment_PrintPreview
                         builder.Append("</b></div></td>")
                         Dim Amtsum = datatable.Compute("Sum(ITN_AMOUNT)", "PC_DESCRIPTION='" & sRowCust("PC_DESCRIPTION").ToString().Replace("'", "''") & "'")
                         Dim Dissum = datatable.Compute("Sum(ITN_DISAMOUNT)", "PC_DESCRIPTION='" & sRowCust("PC_DESCRIPTION").ToString().Replace("'", "''") & "'")
-                        Dim TotalAmount As Double
+                        Dim TotalAmount As Double = 0
 
                         If Not IsDBNull(Amtsum) And Not IsDBNull(Dissum) Then
                             TotalAmount = Amtsum - Dissum
@@ -370,10 +367,8 @@ Partial Class Assessment_PrintPreview
                             Dim iQty As Double = 0
                             Dim iUnitRate As Double = 0
                             Dim iGrosamt As Double = 0
-                            ' These are Integer for the same reason, so advance discounts and nets
-                            ' round to whole units before formatting, as in the charges table.
-                            Dim iDiscAmt As Integer = 0
-                            Dim iCustNet As Integer = 0
+                            Dim iDiscAmt As Double = 0
+                            Dim iCustNet As Double = 0
 
                             If Not IsDBNull(sdtRowCust1("QTY")) Then
                                 iQty = sdtRowCust1("QTY")
@@ -399,7 +394,7 @@ Partial Class Assessment_PrintPreview
                             If Not IsDBNull(sdtRowCust1("ITN_DISAMOUNT")) Then
                                 iDiscAmt = sdtRowCust1("ITN_DISAMOUNT")
                             End If
-                            If dtIpDetails.Rows(0)("IPN_DISCOUNT") > 0 Then
+                            If Not IsDBNull(dtIpDetails.Rows(0)("IPN_DISCOUNT")) AndAlso dtIpDetails.Rows(0)("IPN_DISCOUNT") > 0 Then
                                 builder.Append("<td style='text-align: right;font-weight: lighter;width: 10%;'>")
                                 builder.Append(FormatNumber(iDiscAmt, Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.True))
                                 builder.Append("</td>")

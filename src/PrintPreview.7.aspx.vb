@@ -89,7 +89,7 @@ Partial Public Class Assessment_PrintPreview
                                                "", DtInpatients.Rows(0)("usc_name")))))
                 ' Only one placeholder is replaced in each branch. A positive discount fills
                 ' [Discount], while zero or less hides the discount row through [discountstyle].
-                If DtInpatients.Rows(0)("IPN_DISCOUNT") > 0 Then
+                If Not IsDBNull(DtInpatients.Rows(0)("IPN_DISCOUNT")) AndAlso DtInpatients.Rows(0)("IPN_DISCOUNT") > 0 Then
 
                     html = html.Replace("[Discount]", If(IsDBNull(DtInpatients.Rows(0)("IPN_DISCOUNT")),
                                               "", FormatNumber(DtInpatients.Rows(0)("IPN_DISCOUNT"), Convert.ToInt32(decimalCount), , , TriState.True)))
@@ -110,7 +110,7 @@ Partial Public Class Assessment_PrintPreview
                     html = html.Replace("[Bed]", HttpUtility.HtmlEncode(Convert.ToString(If(IsDBNull(DtWithoutCount.Rows(0)("BDC_NO")), "", DtWithoutCount.Rows(0)("BDC_NO")))))
                     html = html.Replace("[PtType]", HttpUtility.HtmlEncode(Convert.ToString(If(IsDBNull(DtWithoutCount.Rows(0)("PTC_DESC")), "", DtWithoutCount.Rows(0)("PTC_DESC")))))
                     ' A medico-legal admission marked "Y" adds the "-MLC" suffix.
-                    If DtWithoutCount.Rows(0)("IPC_MLC") = "Y" Then
+                    If Convert.ToString(DtWithoutCount.Rows(0)("IPC_MLC")) = "Y" Then
                         html = html.Replace("[mlc]", "-MLC")
                     Else
                         html = html.Replace("[mlc]", "")
@@ -149,9 +149,8 @@ Partial Public Class Assessment_PrintPreview
                 sb.Append("</tr>")
 
                 ' Advance receipt and refund rows are left out of the charges table and shown in
-                ' their own table below. If every row is an advance row, Select returns none and
-                ' CopyToDataTable throws, which ends in the catch block.
-                Dim Dv As DataView = New DataView(DtApprox.Select("PC_DESCRIPTION <>'IP Advance Receipt Details' and PC_DESCRIPTION <>'IP Advance Refund Details'", "BMD_DATE ASC,ORDERNO ASC,PC_DESCRIPTION ASC").CopyToDataTable)
+                ' their own table below.
+                Dim Dv As DataView = New DataView(DtApprox, "PC_DESCRIPTION <>'IP Advance Receipt Details' and PC_DESCRIPTION <>'IP Advance Refund Details'", "BMD_DATE ASC,ORDERNO ASC,PC_DESCRIPTION ASC", DataViewRowState.CurrentRows)
                 ' Distinct descriptions keep the order of the sorted view, so each category is
                 ' listed by its earliest date and order number.
                 Dim dtQty As DataTable = Dv.ToTable(True, "PC_DESCRIPTION")
@@ -165,7 +164,7 @@ Partial Public Class Assessment_PrintPreview
                     sb.Append("<td ><div style='float: left;margin-left:2%;'><b>")
                     sb.Append(HttpUtility.HtmlEncode(Convert.ToString(dr("PC_DESCRIPTION"))))
                     sb.Append("</b></div></td>")
-                    Dim totAmount As Double
+                    Dim totAmount As Double = 0
                     ' Sums run over all rows of that category. Apostrophes are doubled so a
                     ' description containing one does not break the filter expression.
                     Dim Sumamount = DtApprox.Compute("Sum(ITN_AMOUNT)", "PC_DESCRIPTION='" & dr("PC_DESCRIPTION").ToString().Replace("'", "''") & "'")
@@ -218,7 +217,7 @@ Partial Public Class Assessment_PrintPreview
                         sb.Append("<td><div style='float: left;margin-left:2%;font-size:13px;'><b>")
                         sb.Append(HttpUtility.HtmlEncode(Convert.ToString(dr("PC_DESCRIPTION"))))
                         sb.Append("</b></div></td>")
-                        Dim totAmount As Double
+                        Dim totAmount As Double = 0
                         Dim Sumamount = DtApprox.Compute("Sum(ITN_AMOUNT)", "PC_DESCRIPTION='" & dr("PC_DESCRIPTION").ToString().Replace("'", "''") & "'")
                         Dim Sumdistamount = DtApprox.Compute("Sum(ITN_DISAMOUNT)", "PC_DESCRIPTION='" & dr("PC_DESCRIPTION").ToString().Replace("'", "''") & "'")
                         If Not IsDBNull(Sumamount) And Not IsDBNull(Sumdistamount) Then

@@ -72,7 +72,7 @@ Partial Class Assessment_PrintPreview
                             lSBFields.AppendLine("<td  align='left'>" & Server.HtmlEncode(dr("PT_NO").ToString()) & "</td>")
                             lSBFields.AppendLine("<td  align='left'>" & Server.HtmlEncode(dr("PTC_PTNAME").ToString()) & "</td>")
                             lSBFields.AppendLine("<td  align='left'>" & Server.HtmlEncode(dr("IP_NO").ToString()) & "</td>")
-                            lSBFields.AppendLine("<td  align='left'>" & Server.HtmlEncode(dr("PAN_CODE").ToString()) & "</th>")
+                            lSBFields.AppendLine("<td  align='left'>" & Server.HtmlEncode(dr("PAN_CODE").ToString()) & "</td>")
                             lSBFields.AppendLine("<td  align='left'>" & IIf(dr("PAC_ASSESSMENTPENDING") = "Y", "Pending", "Completed") & "</td>")
                             lSBFields.AppendLine("<td  align='left'>" & Server.HtmlEncode(dr("RCC_DESC").ToString()) & "</td>")
                             lSBFields.AppendLine("<td  align='right'>" & dr("PAN_TOTAL") & "</td>")
@@ -94,7 +94,7 @@ Partial Class Assessment_PrintPreview
                             lSBFields.AppendLine("<td  align='left'>" & Server.HtmlEncode(dr("PT_NO").ToString()) & "</td>")
                             lSBFields.AppendLine("<td  align='left'>" & Server.HtmlEncode(dr("PTC_PTNAME").ToString()) & "</td>")
                             lSBFields.AppendLine("<td  align='left'>" & Server.HtmlEncode(dr("IP_NO").ToString()) & "</td>")
-                            lSBFields.AppendLine("<td  align='left'>" & Server.HtmlEncode(dr("PAN_CODE").ToString()) & "</th>")
+                            lSBFields.AppendLine("<td  align='left'>" & Server.HtmlEncode(dr("PAN_CODE").ToString()) & "</td>")
                             lSBFields.AppendLine("<td  align='left'>" & IIf(dr("PAC_ASSESSMENTPENDING") = "Y", "Pending", "Completed") & "</td>")
                             lSBFields.AppendLine("<td  align='left'>" & Server.HtmlEncode(dr("RCC_DESC").ToString()) & "</td>")
                             lSBFields.AppendLine("<td  align='right'>" & dr("PAN_TOTAL") & "</td>")
@@ -169,7 +169,7 @@ Partial Class Assessment_PrintPreview
                     lSBFields.AppendLine("<td  align='left'>" & Server.HtmlEncode(dr("PT_NO").ToString()) & "</td>")
                     lSBFields.AppendLine("<td  align='left'>" & Server.HtmlEncode(dr("PTC_PTNAME").ToString()) & "</td>")
                     lSBFields.AppendLine("<td  align='left'>" & Server.HtmlEncode(dr("IP_NO").ToString()) & "</td>")
-                    lSBFields.AppendLine("<td  align='left'>" & Server.HtmlEncode(dr("PAN_CODE").ToString()) & "</th>")
+                    lSBFields.AppendLine("<td  align='left'>" & Server.HtmlEncode(dr("PAN_CODE").ToString()) & "</td>")
                     lSBFields.AppendLine("<td  align='left'>" & IIf(dr("PAC_ASSESSMENTPENDING") = "Y", "Pending", "Completed") & "</td>")
                     lSBFields.AppendLine("<td  align='left'>" & Server.HtmlEncode(dr("CUC_NAME").ToString()) & "</td>")
                     lSBFields.AppendLine("<td  align='right'>" & dr("PAN_TOTAL") & "</td>")
@@ -227,7 +227,7 @@ Partial Class Assessment_PrintPreview
                 End If
 
                 Dim ldtbDiag As DataTable = New DataTable
-                If PAssDto.ASSREASONCODE.Trim = "AD" Or PAssDto.ASSREASONCODE.Trim = "SR" And PAssDto.Ip_No.Trim.Length <= 0 Then
+                If (PAssDto.ASSREASONCODE.Trim = "AD" Or PAssDto.ASSREASONCODE.Trim = "SR") And PAssDto.Ip_No.Trim.Length <= 0 Then
                     ldtbDiag = PAssBO.GetOPDiagnosis(PAssDto.Pt_No, PAssDto.DOCODE)
                 Else
                     ldtbDiag = PAssBO.GetIPDiagnosis(PAssDto.Ip_No, PAssDto.DOCODE)

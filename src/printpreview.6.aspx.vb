@@ -95,7 +95,7 @@ Partial Class Assessment_PrintPreview
                                                        Server.HtmlEncode(Convert.ToString(DtpatentDt.Rows(0).Item("usc_name")))))
                 ' A positive IPN_DISCOUNT shows the discount amount. Otherwise the template area
                 ' marked [discountstyle] is hidden.
-                If DtpatentDt.Rows(0).Item("IPN_DISCOUNT") > 0 Then
+                If Not IsDBNull(DtpatentDt.Rows(0).Item("IPN_DISCOUNT")) AndAlso DtpatentDt.Rows(0).Item("IPN_DISCOUNT") > 0 Then
                     strType = strType.Replace("[Discount]", If(IsDBNull(DtpatentDt.Rows(0).Item("IPN_DISCOUNT")),
                                                                "", FormatNumber(DtpatentDt.Rows(0).Item("IPN_DISCOUNT"), 2, , , True)))
                 Else
@@ -119,7 +119,7 @@ Partial Class Assessment_PrintPreview
                     strType = strType.Replace("[PtType]", If(IsDBNull(dtIPDetail.Rows(0).Item("PTC_DESC")), "",
                                                              Server.HtmlEncode(Convert.ToString(dtIPDetail.Rows(0).Item("PTC_DESC")))))
                     ' An IPC_MLC value of "Y" appends "-MLC" wherever the template has [mlc].
-                    If dtIPDetail.Rows(0).Item("IPC_MLC") = "Y" Then
+                    If Convert.ToString(dtIPDetail.Rows(0).Item("IPC_MLC")) = "Y" Then
                         strType = strType.Replace("[mlc]", "-MLC")
                     Else
                         strType = strType.Replace("[mlc]", "")
@@ -152,10 +152,7 @@ Partial Class Assessment_PrintPreview
             Dim _qty As Double = 0
             Dim _rate As Double = 0
             Dim _amount As Double
-            ' Per-line discount and net are held as Integer, so they are rounded to whole units.
-            ' For example, a discount of 10.4 is stored as 10, and an amount of 100.75 less 10
-            ' gives a net of 91, printed as "91.00".
-            Dim _disacmount, _netamnount As Integer
+            Dim _disacmount, _netamnount As Double
             Dim sScheme As String
             dtDetail = PatientAssessmentBll.GetApproxCalculationDetailDataView(pipdno)
 
@@ -176,7 +173,7 @@ Partial Class Assessment_PrintPreview
                 ' The Discount column appears only when IPN_DISCOUNT is positive. The colspan
                 ' choice and the per-line discount cell below test the same condition, so all
                 ' three must change together to keep the columns aligned.
-                If DtpatentDt.Rows(0).Item("IPN_DISCOUNT") > 0 Then
+                If Not IsDBNull(DtpatentDt.Rows(0).Item("IPN_DISCOUNT")) AndAlso DtpatentDt.Rows(0).Item("IPN_DISCOUNT") > 0 Then
                     strResultTable.Append("<th style='text-align:right;'>Discount")
                     strResultTable.Append("</th>")
                 End If
@@ -185,15 +182,13 @@ Partial Class Assessment_PrintPreview
                 strResultTable.Append("</tr>")
                 ' Advance receipt and refund rows are excluded here and printed in their own table
                 ' further down. Charges are ordered by ORDERNO, then category, then date.
-                ' CopyToDataTable throws when no charge rows remain, and that exception ends in
-                ' the catch block.
-                Dim Dv As New DataView(dtDetail.Select("PC_DESCRIPTION <>'IP Advance Receipt Details' and PC_DESCRIPTION <>'IP Advance Refund Details'", "ORDERNO ASC,PC_DESCRIPTION ASC,BMD_DATE ASC").CopyToDataTable)
+                Dim Dv As New DataView(dtDetail, "PC_DESCRIPTION <>'IP Advance Receipt Details' and PC_DESCRIPTION <>'IP Advance Refund Details'", "ORDERNO ASC,PC_DESCRIPTION ASC,BMD_DATE ASC", DataViewRowState.CurrentRows)
                 ' The distinct category list keeps the first-seen order of the sorted rows, so
                 ' categories print in ORDERNO order.
                 Dim dtNew As DataTable = Dv.ToTable(True, "PC_DESCRIPTION")
 
                 For Each drv As DataRow In dtNew.Rows
-                    If DtpatentDt.Rows(0).Item("IPN_DISCOUNT") > 0 Then
+                    If Not IsDBNull(DtpatentDt.Rows(0).Item("IPN_DISCOUNT")) AndAlso DtpatentDt.Rows(0).Item("IPN_DISCOUNT") > 0 Then
                         strResultTable.Append("<tr><td colspan='6'><div style='float: left;margin-left:2%;'><b>")
                     Else
                         strResultTable.Append("<tr><td colspan='5'><div style='float: left;margin-left:2%;'><b>")
@@ -201,12 +196,11 @@ Partial Class Assessment_PrintPreview
 
                     strResultTable.Append(Server.HtmlEncode(Convert.ToString(drv("PC_DESCRIPTION"))))
                     strResultTable.Append("</b></div></td>")
-                    ' Category totals are summed over all detail rows of that category from the
-                    ' unrounded columns, not from the rounded line nets below. For example, a
-                    ' gross of 1500 less a discount of 150 prints as "1,350.00".
-                    Dim sumGross As Object = dtDetail.Compute("Sum(ITN_AMOUNT)", "PC_DESCRIPTION='" & drv("PC_DESCRIPTION") & "'")
-                    Dim sumdisc As Object = dtDetail.Compute("Sum(ITN_DISAMOUNT)", "PC_DESCRIPTION='" & drv("PC_DESCRIPTION") & "'")
-                    Dim totAmt As Double
+                    ' Category totals are summed over all detail rows of that category. For
+                    ' example, a gross of 1500 less a discount of 150 prints as "1,350.00".
+                    Dim sumGross As Object = dtDetail.Compute("Sum(ITN_AMOUNT)", "PC_DESCRIPTION='" & drv("PC_DESCRIPTION").ToString().Replace("'", "''") & "'")
+                    Dim sumdisc As Object = dtDetail.Compute("Sum(ITN_DISAMOUNT)", "PC_DESCRIPTION='" & drv("PC_DESCRIPTION").ToString().Replace("'", "''") & "'")
+                    Dim totAmt As Double = 0
                     ' Sum returns DBNull when a category has no non-null values. A null discount
                     ' sum is treated as no discount.
                     If Not IsDBNull(sumGross) And Not IsDBNull(sumdisc) Then
@@ -216,20 +210,20 @@ Partial Class Assessment_PrintPreview
 
                     End If
                     strResultTable.Append("<td style='text-align: right;'><b>")
-                    Dim dtdisc As DataTable = dtDetail.Select("PC_DESCRIPTION='" & drv("PC_DESCRIPTION") & "'").CopyToDataTable
+                    Dim dtdisc As DataTable = dtDetail.Select("PC_DESCRIPTION='" & drv("PC_DESCRIPTION").ToString().Replace("'", "''") & "'").CopyToDataTable
                     ' Only the category's first row is tested here. If it is a ROM row with no
                     ' item description and zero quantity, the category total is left blank.
-                    If ((dtdisc.Rows(0).Item("MOC_CODE") = "ROM") And IsDBNull(dtdisc.Rows(0).Item("ITC_DESC"))) And (dtdisc.Rows(0).Item("QTY") = 0) Then
+                    If ((Convert.ToString(dtdisc.Rows(0).Item("MOC_CODE")) = "ROM") And IsDBNull(dtdisc.Rows(0).Item("ITC_DESC"))) And (If(IsDBNull(dtdisc.Rows(0).Item("QTY")), 0, dtdisc.Rows(0).Item("QTY")) = 0) Then
                         strResultTable.Append("")
                     Else
                         strResultTable.Append(FormatNumber(totAmt, 2, , , True))
                     End If
                     strResultTable.Append("</b></td></tr>")
 
-                    For Each drVItm As DataRow In dtDetail.Select("PC_DESCRIPTION='" & drv("PC_DESCRIPTION") & "'")
+                    For Each drVItm As DataRow In dtDetail.Select("PC_DESCRIPTION='" & drv("PC_DESCRIPTION").ToString().Replace("'", "''") & "'")
                         ' ROM rows with no item description and zero quantity are not printed as
                         ' lines.
-                        If ((drVItm.Item("MOC_CODE") = "ROM") And IsDBNull(drVItm.Item("ITC_DESC"))) And (drVItm.Item("QTY") = 0) Then
+                        If ((Convert.ToString(drVItm.Item("MOC_CODE")) = "ROM") And IsDBNull(drVItm.Item("ITC_DESC"))) And (If(IsDBNull(drVItm.Item("QTY")), 0, drVItm.Item("QTY")) = 0) Then
                             Continue For
                         End If
 
@@ -288,14 +282,14 @@ Partial Class Assessment_PrintPreview
                         If Not IsDBNull(drVItm.Item("ITN_DISAMOUNT")) Then
                             _disacmount = drVItm.Item("ITN_DISAMOUNT")
                         End If
-                        If DtpatentDt.Rows(0).Item("IPN_DISCOUNT") > 0 Then
+                        If Not IsDBNull(DtpatentDt.Rows(0).Item("IPN_DISCOUNT")) AndAlso DtpatentDt.Rows(0).Item("IPN_DISCOUNT") > 0 Then
                             strResultTable.Append("<td style='text-align: right;font-weight: lighter;width: 10%;'>")
                             strResultTable.Append(FormatNumber(_disacmount, 2, , , True))
                             strResultTable.Append("</td>")
 
                         End If
                         _netamnount = 0
-                        _netamnount = CInt(_amount - _disacmount)
+                        _netamnount = _amount - _disacmount
                         strResultTable.Append("<td style='text-align: right;font-weight: lighter;'>")
                         strResultTable.Append(FormatNumber(_netamnount, 2, , , True))
                         strResultTable.Append("</td>")
@@ -331,7 +325,7 @@ Partial Class Assessment_PrintPreview
                     strResultTable.Append("</th>")
                     strResultTable.Append("<th style='text-align:right;'>Gross Amount")
                     strResultTable.Append("</th>")
-                    If DtpatentDt.Rows(0).Item("IPN_DISCOUNT") > 0 Then
+                    If Not IsDBNull(DtpatentDt.Rows(0).Item("IPN_DISCOUNT")) AndAlso DtpatentDt.Rows(0).Item("IPN_DISCOUNT") > 0 Then
                         strResultTable.Append("<th style='text-align:right;'>Discount")
                         strResultTable.Append("</th>")
                     End If
@@ -347,7 +341,7 @@ Partial Class Assessment_PrintPreview
                     ' Unlike the charge table, this table has no ROM skip rule, and the category
                     ' total is always printed.
                     For Each drv As DataRow In dtNew.Rows
-                        If DtpatentDt.Rows(0).Item("IPN_DISCOUNT") > 0 Then
+                        If Not IsDBNull(DtpatentDt.Rows(0).Item("IPN_DISCOUNT")) AndAlso DtpatentDt.Rows(0).Item("IPN_DISCOUNT") > 0 Then
                             strResultTable.Append("<td colspan='6'><div style='float: left;margin-left:2%;'><b>")
                         Else
                             strResultTable.Append("<td colspan='5'><div style='float: left;margin-left:2%;'><b>")
@@ -355,10 +349,10 @@ Partial Class Assessment_PrintPreview
 
                         strResultTable.Append(Server.HtmlEncode(Convert.ToString(drv("PC_DESCRIPTION"))))
                         strResultTable.Append("</b></div></td>")
-                        Dim sumGross As Object = dtDetail.Compute("Sum(ITN_AMOUNT)", "PC_DESCRIPTION='" & drv("PC_DESCRIPTION") & "'")
-                        Dim sumdisc As Object = dtDetail.Compute("Sum(ITN_DISAMOUNT)", "PC_DESCRIPTION='" & drv("PC_DESCRIPTION") & "'")
+                        Dim sumGross As Object = dtDetail.Compute("Sum(ITN_AMOUNT)", "PC_DESCRIPTION='" & drv("PC_DESCRIPTION").ToString().Replace("'", "''") & "'")
+                        Dim sumdisc As Object = dtDetail.Compute("Sum(ITN_DISAMOUNT)", "PC_DESCRIPTION='" & drv("PC_DESCRIPTION").ToString().Replace("'", "''") & "'")
 
-                        Dim totAmt As Double
+                        Dim totAmt As Double = 0
                         If Not IsDBNull(sumGross) And Not IsDBNull(sumdisc) Then
                             totAmt = sumGross - sumdisc
                         ElseIf Not IsDBNull(sumGross) And IsDBNull(sumdisc) Then
@@ -369,7 +363,7 @@ Partial Class Assessment_PrintPreview
                         strResultTable.Append(FormatNumber(totAmt, 2, , , True))
                         strResultTable.Append("</b></td>")
 
-                        For Each drVItm As DataRow In dtDetail.Select("PC_DESCRIPTION='" & drv("PC_DESCRIPTION") & "'")
+                        For Each drVItm As DataRow In dtDetail.Select("PC_DESCRIPTION='" & drv("PC_DESCRIPTION").ToString().Replace("'", "''") & "'")
                             sScheme = "&nbsp;"
                             If Not IsDBNull(drVItm.Item("RPC_SCHEME")) Then
                                 If drVItm.Item("RPC_SCHEME") = "Y" Then
@@ -428,15 +422,13 @@ Partial Class Assessment_PrintPreview
                             If Not IsDBNull(drVItm.Item("ITN_DISAMOUNT")) Then
                                 _disacmount = drVItm.Item("ITN_DISAMOUNT")
                             End If
-                            If DtpatentDt.Rows(0).Item("IPN_DISCOUNT") > 0 Then
+                            If Not IsDBNull(DtpatentDt.Rows(0).Item("IPN_DISCOUNT")) AndAlso DtpatentDt.Rows(0).Item("IPN_DISCOUNT") > 0 Then
                                 strResultTable.Append("<td style='text-align: right;font-weight: lighter;width: 10%;'>")
                                 strResultTable.Append(FormatNumber(_disacmount, 2, , , True))
                                 strResultTable.Append("</td>")
                             End If
                             _netamnount = 0
-                            ' The same Integer rounding applies here, so receipt and refund line
-                            ' nets show whole units.
-                            _netamnount = CInt(_amount - _disacmount)
+                            _netamnount = _amount - _disacmount
                             strResultTable.Append("<td style='text-align: right;font-weight: lighter;'>")
                             strResultTable.Append(FormatNumber(_netamnount, 2, , , True))
                             strResultTable.Append("</td>")

@@ -64,16 +64,47 @@ Public Class ApproxBillTests
         Assert.Contains(" Slno Description Net Amount 1 Room Rent 6,000.00 2 Pharmacy 240.00 Slno Description Net Amount 1 IP Advance Receipt Details 5,000.00 Gross Amount", text)
     End Sub
 
+    ''' <summary>The three bill layouts: detailed, summary and the branch's form 95.</summary>
+    Private Shared Function PrintAll(ByVal branch As Branch) As String()
+        Dim detailed As String = branch.Print("Page=APROXBILPRINT&type=detailed&Slno=" & branch.Code)
+        Dim summary As String = branch.Print("Page=APROXBILPRINT&type=summary&Slno=" & branch.Code)
+        branch.Db("INSERT INTO PARAMETER_SETTINGS VALUES (@k, '95');")
+        Return {detailed, summary, branch.Print("Page=APROXBILPRINT&type=detailed&Slno=" & branch.Code)}
+    End Function
+
     <Fact>
-    Public Sub ABillOfAdvancesAloneShowsTheErrorAndLogsIt()
-        Dim branch As New Branch
-        branch.Db("INSERT INTO IP_BILL_DETAIL (IP_NO, PC_DESCRIPTION, BMD_DATE, ITN_AMOUNT) VALUES (@k, 'IP Advance Receipt Details', '2026-12-10', 5000);")
-        Dim html As String = branch.Html("Page=APROXBILPRINT&type=summary&Slno=" & branch.Code)
-        Assert.Contains("ShowError('Error','Something Wrong Happens ')", html)
-        Assert.Contains("<div id=""PrintAreaDiv""></div>", html)
-        Dim log As String = IO.File.ReadAllText(IO.Path.Combine(IO.Path.GetDirectoryName(Environment.GetEnvironmentVariable("SITE_DB")), "ErrorLog.txt"))
-        Assert.Contains("Method : LoadApproxBillSummary , Exception: ", log)
-        Assert.Contains("Slno=" & branch.Code, log)
+    Public Sub ABillOfAdvancesAlonePrintsTheAdvanceTable()
+        Dim branch As Branch = WithBill(654)
+        branch.Db("DELETE FROM IP_BILL_DETAIL WHERE IP_NO = @k AND PC_DESCRIPTION <> 'IP Advance Receipt Details';")
+        Dim texts As String() = PrintAll(branch)
+        Assert.Contains(" Net Amount Description Date Qty Rate Gross Amount Discount Net Amount IP Advance Receipt Details 5,000.00 10/12/2026 0.00 0.00 5,000.00 0.00 5,000.00 ", texts(0))
+        Assert.Contains(" Slno Description Net Amount Slno Description Net Amount 1 IP Advance Receipt Details 5,000.00 ", texts(1))
+        Assert.Contains(" Net Amount Description Date Qty Rate Gross Amount Discount Net Amount IP Advance Receipt Details 5,000.00 10/12/2026 0.00 0.00 5,000.00 0.00 5,000.00 ", texts(2))
+    End Sub
+
+    <Fact>
+    Public Sub LineDiscountsAndNetsKeepTheirFractions()
+        Dim branch As Branch = WithBill(654)
+        branch.Db("UPDATE IP_BILL_DETAIL SET ITN_AMOUNT = ITN_AMOUNT + 0.75, ITN_DISAMOUNT = ITN_DISAMOUNT + 0.5 WHERE IP_NO = @k AND MOC_CODE IN ('PHA', '');")
+        Dim texts As String() = PrintAll(branch)
+        For Each text As String In {texts(0), texts(2)}
+            Assert.Contains(" Pharmacy 240.25 * Paracetamol 11/12/2026 10.00 2.50 250.75 10.50 240.25 ", text)
+            Assert.Contains(" IP Advance Receipt Details 5,000.25 10/12/2026 0.00 0.00 5,000.75 0.50 5,000.25 ", text)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub NullDiscountMlcItemCodeAndQuantityStillPrintTheBill()
+        Dim branch As Branch = WithBill(654)
+        branch.Db("UPDATE IP_BILL SET IPN_DISCOUNT = NULL WHERE IP_NO = @k; UPDATE INPATIENT SET IPC_MLC = NULL WHERE IP_NO = @k;" &
+            "UPDATE IP_BILL_DETAIL SET QTY = NULL WHERE IP_NO = @k AND ITC_DESC IS NULL; UPDATE IP_BILL_DETAIL SET MOC_CODE = NULL WHERE IP_NO = @k AND MOC_CODE = 'PHA';")
+        Dim texts As String() = PrintAll(branch)
+        For Each text As String In texts
+            Assert.Contains(" IP No: " & branch.Code & " Name: John Mathew ", text)
+            Assert.Contains(" Pharmacy 240.00 ", text)
+        Next
+        Assert.Contains(" Gross Amount Net Amount Room Rent 6,000.00 Private Room 10/12/2026 2.00 3,000.00 6,000.00 6,000.00 11/12/2026 0.00 0.00 0.00 0.00 Pharmacy ", texts(0))
+        Assert.Contains(" Gross Amount Net Amount Room Rent 6,000.00 Private Room 10/12/2026 2.00 3,000.00 6,000.00 6,000.00 Pharmacy ", texts(2))
     End Sub
 
     <Fact>

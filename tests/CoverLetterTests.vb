@@ -14,8 +14,8 @@ Public Class CoverLetterTests
         Dim text As String = branch.Print("Page=COVERLETTER&PanNo=" & k)
         Assert.Contains("Date: " & Today.ToString("dd/MM/yyyy"), text)
         Assert.Contains("treatment of John Mathew (Patient No. " & k & ", IP No. " & k & ")", text)
-        ' An admission: the doctor's out-patient diagnoses, not the in-patient one.
-        Assert.Contains("John Mathew, relative Mary, is to be admitted on 20/12/2026 for Osteoarthritis. The planned surgery is Knee Replacement,Arthroscopy, with an expected stay of 5 days.", text)
+        ' An admission of a patient with an IP number: the doctor's in-patient diagnosis.
+        Assert.Contains("John Mathew, relative Mary, is to be admitted on 20/12/2026 for Fracture. The planned surgery is Knee Replacement,Arthroscopy, with an expected stay of 5 days.", text)
         Assert.Contains("The estimated cost of treatment is 1234567.50 (Twelve Lakh Thirty Four Thousand Five Hundred and Sixty Seven Rupees and Fifty Paise Only).", text)
     End Sub
 
