@@ -13,7 +13,7 @@ Partial Class Assessment_PrintPreview
     ''' </summary>
     Private Sub LoadApproximateBill()
         Dim dtIPDetail As DataTable, dtDetail As New DataTable
-        Dim strType As String = ""
+        Dim strTemplate As String = ""
         Dim nfunction As New GenFunction
         Dim PatientAssessmentBll As New PAssessmentBLL
         Dim assessmentDto As New PAssessmentDto
@@ -30,16 +30,16 @@ Partial Class Assessment_PrintPreview
             Dim reader As StreamReader = finfo.OpenText()
             ' The template is HTML-decoded before filling, so any entities in the file become
             ' literal characters in the output.
-            strType = Server.HtmlDecode(reader.ReadToEnd())
+            strTemplate = Server.HtmlDecode(reader.ReadToEnd())
             reader.Close()
-            nfunction.HospitalInformation(strType, "")
+            nfunction.HospitalInformation(strTemplate, "")
             ' The same Slno value keys both the header lookup and the itemized detail lookup, so
             ' both tables describe one admission.
-            Dim pipdno As String = Request.Item("Slno")
+            Dim strIpNo As String = Request.Item("Slno")
 
             Dim DtpatentDt As New DataTable
 
-            DtpatentDt = PatientAssessmentBll.GetApproxCalculationDataView("", "", pipdno)
+            DtpatentDt = PatientAssessmentBll.GetApproxCalculationDataView("", "", strIpNo)
 
             ' With no header row, the header placeholders are left in the output unreplaced. The
             ' detail tables below still read the first header row for the discount flag, so they
@@ -47,15 +47,15 @@ Partial Class Assessment_PrintPreview
             If DtpatentDt.Rows.Count > 0 Then
                 If Not IsDBNull(DtpatentDt.Rows(0).Item("IPD_FROM")) Then
                     ' Dates are printed as dd/MM/yyyy, and a null date prints as blank.
-                    strType = strType.Replace("[AdmnDate]", New GenFunction().GetDateString(CDate(DtpatentDt.Rows(0).Item("IPD_FROM")), "dd/MM/yyyy"))
+                    strTemplate = strTemplate.Replace("[AdmnDate]", New GenFunction().GetDateString(CDate(DtpatentDt.Rows(0).Item("IPD_FROM")), "dd/MM/yyyy"))
 
                 Else
-                    strType = strType.Replace("[AdmnDate]", "")
+                    strTemplate = strTemplate.Replace("[AdmnDate]", "")
                 End If
                 If Not IsDBNull(DtpatentDt.Rows(0).Item("IPD_UPTO")) Then
-                    strType = strType.Replace("[UptoDate]", New GenFunction().GetDateString(CDate(DtpatentDt.Rows(0).Item("IPD_UPTO")), "dd/MM/yyyy"))
+                    strTemplate = strTemplate.Replace("[UptoDate]", New GenFunction().GetDateString(CDate(DtpatentDt.Rows(0).Item("IPD_UPTO")), "dd/MM/yyyy"))
                 Else
-                    strType = strType.Replace("[UptoDate]", "")
+                    strTemplate = strTemplate.Replace("[UptoDate]", "")
                 End If
 
 
@@ -63,85 +63,85 @@ Partial Class Assessment_PrintPreview
                 ' InnerHtml. Amounts are not encoded; they go through FormatNumber with 2 decimals
                 ' and digit grouping instead, e.g. 1234.5 prints as "1,234.50" with the current
                 ' culture's separators.
-                strType = strType.Replace("[ptno]", If(IsDBNull(DtpatentDt.Rows(0).Item("PT_NO")), "", Server.HtmlEncode(Convert.ToString(DtpatentDt.Rows(0).Item("PT_NO")))))
-                strType = strType.Replace("[IpNo]", If(IsDBNull(DtpatentDt.Rows(0).Item("IP_NO")), "", Server.HtmlEncode(Convert.ToString(DtpatentDt.Rows(0).Item("IP_NO")))))
-                strType = strType.Replace("[Doctor]", If(IsDBNull(DtpatentDt.Rows(0).Item("DOCTOR")), "", Server.HtmlEncode(Convert.ToString(DtpatentDt.Rows(0).Item("DOCTOR")))))
-                strType = strType.Replace("[DepartMent]", If(IsDBNull(DtpatentDt.Rows(0).Item("DPC_DESC")), "", Server.HtmlEncode(Convert.ToString(DtpatentDt.Rows(0).Item("DPC_DESC")))))
-                strType = strType.Replace("[NetAmount]", If(IsDBNull(DtpatentDt.Rows(0).Item("IPN_NETAMT")), "", FormatNumber(DtpatentDt.Rows(0).Item("IPN_NETAMT"), 2, , , True)))
-                strType = strType.Replace("[GrosAmount]", If(IsDBNull(DtpatentDt.Rows(0).Item("IPN_GROSS")), "", FormatNumber(DtpatentDt.Rows(0).Item("IPN_GROSS"), 2, , , True)))
-                strType = strType.Replace("[SalesReturn]", If(IsDBNull(DtpatentDt.Rows(0).Item("IPN_OTHER")),
+                strTemplate = strTemplate.Replace("[ptno]", If(IsDBNull(DtpatentDt.Rows(0).Item("PT_NO")), "", Server.HtmlEncode(Convert.ToString(DtpatentDt.Rows(0).Item("PT_NO")))))
+                strTemplate = strTemplate.Replace("[IpNo]", If(IsDBNull(DtpatentDt.Rows(0).Item("IP_NO")), "", Server.HtmlEncode(Convert.ToString(DtpatentDt.Rows(0).Item("IP_NO")))))
+                strTemplate = strTemplate.Replace("[Doctor]", If(IsDBNull(DtpatentDt.Rows(0).Item("DOCTOR")), "", Server.HtmlEncode(Convert.ToString(DtpatentDt.Rows(0).Item("DOCTOR")))))
+                strTemplate = strTemplate.Replace("[DepartMent]", If(IsDBNull(DtpatentDt.Rows(0).Item("DPC_DESC")), "", Server.HtmlEncode(Convert.ToString(DtpatentDt.Rows(0).Item("DPC_DESC")))))
+                strTemplate = strTemplate.Replace("[NetAmount]", If(IsDBNull(DtpatentDt.Rows(0).Item("IPN_NETAMT")), "", FormatNumber(DtpatentDt.Rows(0).Item("IPN_NETAMT"), 2, , , True)))
+                strTemplate = strTemplate.Replace("[GrosAmount]", If(IsDBNull(DtpatentDt.Rows(0).Item("IPN_GROSS")), "", FormatNumber(DtpatentDt.Rows(0).Item("IPN_GROSS"), 2, , , True)))
+                strTemplate = strTemplate.Replace("[SalesReturn]", If(IsDBNull(DtpatentDt.Rows(0).Item("IPN_OTHER")),
                                                               "", FormatNumber(DtpatentDt.Rows(0).Item("IPN_OTHER"), 2, , , True)))
-                strType = strType.Replace("[CoPayAmount]", If(IsDBNull(DtpatentDt.Rows(0).Item("IPN_TOTCOPAYMENT")),
+                strTemplate = strTemplate.Replace("[CoPayAmount]", If(IsDBNull(DtpatentDt.Rows(0).Item("IPN_TOTCOPAYMENT")),
                                                               "", FormatNumber(DtpatentDt.Rows(0).Item("IPN_TOTCOPAYMENT"), 2, , , True)))
-                strType = strType.Replace("[Advance]", If(IsDBNull(DtpatentDt.Rows(0).Item("IPN_ADVANCE")),
+                strTemplate = strTemplate.Replace("[Advance]", If(IsDBNull(DtpatentDt.Rows(0).Item("IPN_ADVANCE")),
                                                           "", FormatNumber(DtpatentDt.Rows(0).Item("IPN_ADVANCE"), 2, , , True)))
-                strType = strType.Replace("[PatientPayable]", If(IsDBNull(DtpatentDt.Rows(0).Item("IPN_PTPAYABLE")),
+                strTemplate = strTemplate.Replace("[PatientPayable]", If(IsDBNull(DtpatentDt.Rows(0).Item("IPN_PTPAYABLE")),
                                                                  "", FormatNumber(DtpatentDt.Rows(0).Item("IPN_PTPAYABLE"), 2, , , True)))
                 ' Patient payable is printed twice from the same column, once as a number and once
                 ' in words.
-                strType = strType.Replace("[PatientPayableInChar]", If(IsDBNull(DtpatentDt.Rows(0).Item("IPN_PTPAYABLE")),
+                strTemplate = strTemplate.Replace("[PatientPayableInChar]", If(IsDBNull(DtpatentDt.Rows(0).Item("IPN_PTPAYABLE")),
                                      "", NumberToWords(DtpatentDt.Rows(0).Item("IPN_PTPAYABLE"))))
                 ' The insurance advance placeholder is always blanked.
-                strType = strType.Replace("[InsAdvance]", "")
+                strTemplate = strTemplate.Replace("[InsAdvance]", "")
 
-                strType = strType.Replace("[nonInsuredAmnt]", If(IsDBNull(DtpatentDt.Rows(0).Item("IPN_NONINSURED")),
+                strTemplate = strTemplate.Replace("[nonInsuredAmnt]", If(IsDBNull(DtpatentDt.Rows(0).Item("IPN_NONINSURED")),
                          "", FormatNumber(DtpatentDt.Rows(0).Item("IPN_NONINSURED"), 2, , , True)))
-                strType = strType.Replace("[ClAmount]", If(IsDBNull(DtpatentDt.Rows(0).Item("IPN_CREDIT")),
+                strTemplate = strTemplate.Replace("[ClAmount]", If(IsDBNull(DtpatentDt.Rows(0).Item("IPN_CREDIT")),
                          "", FormatNumber(DtpatentDt.Rows(0).Item("IPN_CREDIT"), 2, , , True)))
-                strType = strType.Replace("[ClAmountInWords]", If(IsDBNull(DtpatentDt.Rows(0).Item("IPN_CREDIT")),
+                strTemplate = strTemplate.Replace("[ClAmountInWords]", If(IsDBNull(DtpatentDt.Rows(0).Item("IPN_CREDIT")),
                        "", NumberToWords(DtpatentDt.Rows(0).Item("IPN_CREDIT"))))
 
-                strType = strType.Replace("[User]", If(IsDBNull(DtpatentDt.Rows(0).Item("usc_name")), "",
+                strTemplate = strTemplate.Replace("[User]", If(IsDBNull(DtpatentDt.Rows(0).Item("usc_name")), "",
                                                        Server.HtmlEncode(Convert.ToString(DtpatentDt.Rows(0).Item("usc_name")))))
                 ' A positive IPN_DISCOUNT shows the discount amount. Otherwise the template area
                 ' marked [discountstyle] is hidden.
                 If Not IsDBNull(DtpatentDt.Rows(0).Item("IPN_DISCOUNT")) AndAlso DtpatentDt.Rows(0).Item("IPN_DISCOUNT") > 0 Then
-                    strType = strType.Replace("[Discount]", If(IsDBNull(DtpatentDt.Rows(0).Item("IPN_DISCOUNT")),
+                    strTemplate = strTemplate.Replace("[Discount]", If(IsDBNull(DtpatentDt.Rows(0).Item("IPN_DISCOUNT")),
                                                                "", FormatNumber(DtpatentDt.Rows(0).Item("IPN_DISCOUNT"), 2, , , True)))
                 Else
-                    strType = strType.Replace("[discountstyle]", "display:none;")
+                    strTemplate = strTemplate.Replace("[discountstyle]", "display:none;")
                 End If
                 ' With no customer, the customer text is blanked and the template area marked
                 ' [display] is hidden.
                 If Not IsDBNull(DtpatentDt.Rows(0).Item("CUC_NAME")) Then
-                    strType = strType.Replace("[customer]", Server.HtmlEncode(CStr(DtpatentDt.Rows(0).Item("CUC_NAME"))))
+                    strTemplate = strTemplate.Replace("[customer]", Server.HtmlEncode(CStr(DtpatentDt.Rows(0).Item("CUC_NAME"))))
                 Else
-                    strType = strType.Replace("[customer]", "")
-                    strType = strType.Replace("[display]", "display:none;")
+                    strTemplate = strTemplate.Replace("[customer]", "")
+                    strTemplate = strTemplate.Replace("[display]", "display:none;")
                 End If
 
                 ' Bed, patient type, name and address come from a second lookup keyed by the
                 ' header's IP_NO, not by Slno.
                 dtIPDetail = PatientAssessmentBll.GetIpDetails(DtpatentDt.Rows(0).Item("IP_NO"))
                 If dtIPDetail.Rows.Count > 0 Then
-                    strType = strType.Replace("[Bed]", If(IsDBNull(dtIPDetail.Rows(0).Item("BDC_NO")), "",
+                    strTemplate = strTemplate.Replace("[Bed]", If(IsDBNull(dtIPDetail.Rows(0).Item("BDC_NO")), "",
                                                           Server.HtmlEncode(Convert.ToString(dtIPDetail.Rows(0).Item("BDC_NO")))))
-                    strType = strType.Replace("[PtType]", If(IsDBNull(dtIPDetail.Rows(0).Item("PTC_DESC")), "",
+                    strTemplate = strTemplate.Replace("[PtType]", If(IsDBNull(dtIPDetail.Rows(0).Item("PTC_DESC")), "",
                                                              Server.HtmlEncode(Convert.ToString(dtIPDetail.Rows(0).Item("PTC_DESC")))))
                     ' An IPC_MLC value of "Y" appends "-MLC" wherever the template has [mlc].
                     If Convert.ToString(dtIPDetail.Rows(0).Item("IPC_MLC")) = "Y" Then
-                        strType = strType.Replace("[mlc]", "-MLC")
+                        strTemplate = strTemplate.Replace("[mlc]", "-MLC")
                     Else
-                        strType = strType.Replace("[mlc]", "")
+                        strTemplate = strTemplate.Replace("[mlc]", "")
                     End If
-                    strType = strType.Replace("[PtName]", If(IsDBNull(dtIPDetail.Rows(0).Item("name")), "", Server.HtmlEncode(Convert.ToString(dtIPDetail.Rows(0).Item("name")))))
+                    strTemplate = strTemplate.Replace("[PtName]", If(IsDBNull(dtIPDetail.Rows(0).Item("name")), "", Server.HtmlEncode(Convert.ToString(dtIPDetail.Rows(0).Item("name")))))
 
                     If IsDBNull(dtIPDetail.Rows(0).Item("IPC_PRADD1")) Then
-                        strType = strType.Replace("[Address1]", "")
+                        strTemplate = strTemplate.Replace("[Address1]", "")
                     Else
                         ' Address lines are converted to proper case before encoding, e.g. "12
                         ' MAIN ROAD" becomes "12 Main Road".
-                        strType = strType.Replace("[Address1]", Server.HtmlEncode(StrConv(dtIPDetail.Rows(0).Item("IPC_PRADD1"), VbStrConv.ProperCase)))
+                        strTemplate = strTemplate.Replace("[Address1]", Server.HtmlEncode(StrConv(dtIPDetail.Rows(0).Item("IPC_PRADD1"), VbStrConv.ProperCase)))
                     End If
                     If IsDBNull(dtIPDetail.Rows(0).Item("IPC_PRADD2")) Then
-                        strType = strType.Replace("[Address2]", "")
+                        strTemplate = strTemplate.Replace("[Address2]", "")
                     Else
-                        strType = strType.Replace("[Address2]", Server.HtmlEncode(StrConv(dtIPDetail.Rows(0).Item("IPC_PRADD2"), VbStrConv.ProperCase)))
+                        strTemplate = strTemplate.Replace("[Address2]", Server.HtmlEncode(StrConv(dtIPDetail.Rows(0).Item("IPC_PRADD2"), VbStrConv.ProperCase)))
                     End If
                     If IsDBNull(dtIPDetail.Rows(0).Item("address")) Then
-                        strType = strType.Replace("[Address3]", "")
+                        strTemplate = strTemplate.Replace("[Address3]", "")
                     Else
-                        strType = strType.Replace("[Address3]", Server.HtmlEncode(StrConv(dtIPDetail.Rows(0).Item("address"), VbStrConv.ProperCase)))
+                        strTemplate = strTemplate.Replace("[Address3]", Server.HtmlEncode(StrConv(dtIPDetail.Rows(0).Item("address"), VbStrConv.ProperCase)))
                     End If
 
                 End If
@@ -154,7 +154,7 @@ Partial Class Assessment_PrintPreview
             Dim _amount As Double
             Dim _disacmount, _netamnount As Double
             Dim sScheme As String
-            dtDetail = PatientAssessmentBll.GetApproxCalculationDetailDataView(pipdno)
+            dtDetail = PatientAssessmentBll.GetApproxCalculationDetailDataView(strIpNo)
 
             Dim strResultTable As New System.Text.StringBuilder
             If dtDetail.Rows.Count > 0 Then
@@ -305,7 +305,7 @@ Partial Class Assessment_PrintPreview
 
             ' With no detail rows, the StringBuilder is empty and [Details] is replaced by
             ' nothing.
-            strType = strType.Replace("[Details]", strResultTable.ToString)
+            strTemplate = strTemplate.Replace("[Details]", strResultTable.ToString)
             If dtDetail.Rows.Count > 0 Then
 
                 ' The advance table is built only when receipt or refund rows exist; otherwise
@@ -445,13 +445,13 @@ Partial Class Assessment_PrintPreview
 
 
                 End If
-                strType = strType.Replace("[IPAdvncDetails]", strResultTable.ToString)
+                strTemplate = strTemplate.Replace("[IPAdvncDetails]", strResultTable.ToString)
             Else
-                strType = strType.Replace("[IPAdvncDetails]", "")
+                strTemplate = strTemplate.Replace("[IPAdvncDetails]", "")
             End If
             ' The page output is raw HTML from the template and generated tables, which is why
             ' database text is encoded before insertion.
-            PrintAreaDiv.InnerHtml = strType
+            PrintAreaDiv.InnerHtml = strTemplate
             PrintAreaDiv.Visible = True
         Catch ex As Exception
 

@@ -37,7 +37,7 @@ Partial Public Class Assessment_PrintPreview
             ' header and the detail rows.
             Dim Slno As String = Request("Slno")
             Dim DtInpatients As New DataTable
-            Dim DtWithoutCount As DataTable
+            Dim DtIpPatientDetails As DataTable
             DtInpatients = assessmentBll.GetApproxCalculationDataView("", "", Slno)
             ' When no header row is found, the admission, patient and amount placeholders are not
             ' replaced and stay in the page as written in the template.
@@ -105,32 +105,32 @@ Partial Public Class Assessment_PrintPreview
                 End If
                 ' Bed, patient type, name and address come from a second lookup keyed by the IP
                 ' number of the header row.
-                DtWithoutCount = assessmentBll.GetIpDetails(DtInpatients.Rows(0)("IP_NO"))
-                If DtWithoutCount.Rows.Count > 0 Then
-                    html = html.Replace("[Bed]", HttpUtility.HtmlEncode(Convert.ToString(If(IsDBNull(DtWithoutCount.Rows(0)("BDC_NO")), "", DtWithoutCount.Rows(0)("BDC_NO")))))
-                    html = html.Replace("[PtType]", HttpUtility.HtmlEncode(Convert.ToString(If(IsDBNull(DtWithoutCount.Rows(0)("PTC_DESC")), "", DtWithoutCount.Rows(0)("PTC_DESC")))))
+                DtIpPatientDetails = assessmentBll.GetIpDetails(DtInpatients.Rows(0)("IP_NO"))
+                If DtIpPatientDetails.Rows.Count > 0 Then
+                    html = html.Replace("[Bed]", HttpUtility.HtmlEncode(Convert.ToString(If(IsDBNull(DtIpPatientDetails.Rows(0)("BDC_NO")), "", DtIpPatientDetails.Rows(0)("BDC_NO")))))
+                    html = html.Replace("[PtType]", HttpUtility.HtmlEncode(Convert.ToString(If(IsDBNull(DtIpPatientDetails.Rows(0)("PTC_DESC")), "", DtIpPatientDetails.Rows(0)("PTC_DESC")))))
                     ' A medico-legal admission marked "Y" adds the "-MLC" suffix.
-                    If Convert.ToString(DtWithoutCount.Rows(0)("IPC_MLC")) = "Y" Then
+                    If Convert.ToString(DtIpPatientDetails.Rows(0)("IPC_MLC")) = "Y" Then
                         html = html.Replace("[mlc]", "-MLC")
                     Else
                         html = html.Replace("[mlc]", "")
                     End If
-                    html = html.Replace("[PtName]", HttpUtility.HtmlEncode(Convert.ToString(If(IsDBNull(DtWithoutCount.Rows(0)("name")), "", DtWithoutCount.Rows(0)("name")))))
-                    If IsDBNull(DtWithoutCount.Rows(0)("IPC_PRADD1")) Then
+                    html = html.Replace("[PtName]", HttpUtility.HtmlEncode(Convert.ToString(If(IsDBNull(DtIpPatientDetails.Rows(0)("name")), "", DtIpPatientDetails.Rows(0)("name")))))
+                    If IsDBNull(DtIpPatientDetails.Rows(0)("IPC_PRADD1")) Then
                         html = html.Replace("[Address1]", "")
                     Else
-                        html = html.Replace("[Address1]", HttpUtility.HtmlEncode(Convert.ToString(DtWithoutCount.Rows(0)("IPC_PRADD1"))))
+                        html = html.Replace("[Address1]", HttpUtility.HtmlEncode(Convert.ToString(DtIpPatientDetails.Rows(0)("IPC_PRADD1"))))
                     End If
-                    If IsDBNull(DtWithoutCount.Rows(0)("IPC_PRADD2")) Then
+                    If IsDBNull(DtIpPatientDetails.Rows(0)("IPC_PRADD2")) Then
                         html = html.Replace("[Address2]", "")
                     Else
-                        html = html.Replace("[Address2]", HttpUtility.HtmlEncode(Convert.ToString(DtWithoutCount.Rows(0)("IPC_PRADD2"))))
+                        html = html.Replace("[Address2]", HttpUtility.HtmlEncode(Convert.ToString(DtIpPatientDetails.Rows(0)("IPC_PRADD2"))))
                     End If
-                    If IsDBNull(DtWithoutCount.Rows(0)("address")) Then
+                    If IsDBNull(DtIpPatientDetails.Rows(0)("address")) Then
                         html = html.Replace("[Address3]", "")
 
                     Else
-                        html = html.Replace("[Address3]", HttpUtility.HtmlEncode(Convert.ToString(DtWithoutCount.Rows(0)("address"))))
+                        html = html.Replace("[Address3]", HttpUtility.HtmlEncode(Convert.ToString(DtIpPatientDetails.Rows(0)("address"))))
                     End If
                 End If
             End If
@@ -153,9 +153,9 @@ Partial Public Class Assessment_PrintPreview
                 Dim Dv As DataView = New DataView(DtApprox, "PC_DESCRIPTION <>'IP Advance Receipt Details' and PC_DESCRIPTION <>'IP Advance Refund Details'", "BMD_DATE ASC,ORDERNO ASC,PC_DESCRIPTION ASC", DataViewRowState.CurrentRows)
                 ' Distinct descriptions keep the order of the sorted view, so each category is
                 ' listed by its earliest date and order number.
-                Dim dtQty As DataTable = Dv.ToTable(True, "PC_DESCRIPTION")
+                Dim dtCategories As DataTable = Dv.ToTable(True, "PC_DESCRIPTION")
 
-                For Each dr As DataRow In dtQty.Rows
+                For Each dr As DataRow In dtCategories.Rows
                     sb.Append("<tr>")
                     sb.Append("<td style='text-align: left;'><b>")
                     slNumber = slNumber + 1
@@ -205,9 +205,9 @@ Partial Public Class Assessment_PrintPreview
                     sb.Append("</tr>")
                     sb.Append("<tr>")
                     Dim DvAdvnc As DataView = New DataView(DtApprox.Select("PC_DESCRIPTION ='IP Advance Receipt Details' or PC_DESCRIPTION ='IP Advance Refund Details'", "BMD_DATE ASC,ORDERNO ASC,PC_DESCRIPTION ASC").CopyToDataTable)
-                    Dim dtadvanceQty As DataTable = DvAdvnc.ToTable(True, "PC_DESCRIPTION")
+                    Dim dtAdvanceCategories As DataTable = DvAdvnc.ToTable(True, "PC_DESCRIPTION")
 
-                    For Each dr As DataRow In dtadvanceQty.Rows
+                    For Each dr As DataRow In dtAdvanceCategories.Rows
                         sb.Append("<tr>")
 
                         sb.Append("<td style='text-align: left;'><b>")
@@ -254,7 +254,7 @@ Partial Public Class Assessment_PrintPreview
     End Sub
 
     Public Shared Function NumberToWords(ByVal Num As Decimal) As String
-        Dim CurrnctDt As New DataTable
+        Dim CurrencyDt As New DataTable
         ' Rounds to two decimals with no digit grouping, so the string converts back to Decimal.
         ' This keeps the fraction to whole paisa, which is why the paisa recursion below ends
         ' after one level.
@@ -329,11 +329,11 @@ Partial Public Class Assessment_PrintPreview
             PaisaWords = NumberToWords(Paisa)
         End If
         Dim Tmp As String = ""
-        CurrnctDt = New PharmacyStoreBLL().GetCurrency()
+        CurrencyDt = New PharmacyStoreBLL().GetCurrency()
         ' The currency name, coin name and "Only" are added only when there are paisa; whole
         ' amounts return the bare words. Row 0 of the currency table must exist in that case.
         If PaisaWords.Trim.Length > 0 Then
-            Tmp = sb.ToString() & CurrnctDt.Rows(0)("CURRANCY") & " and " & PaisaWords & CurrnctDt.Rows(0)("COINNOTATION") & " Only"
+            Tmp = sb.ToString() & CurrencyDt.Rows(0)("CURRANCY") & " and " & PaisaWords & CurrencyDt.Rows(0)("COINNOTATION") & " Only"
         Else
             Tmp = sb.ToString()
         End If

@@ -58,13 +58,13 @@ Partial Class Assessment_PrintPreview
                 lSBFields.AppendLine("<th style='text-align: right;'  align='right'>Current Approximate Amount</th>")
                 lSBFields.AppendLine("</tr>")
                 Dim I As Integer = 0
-                Dim dlbAmt As Long
+                Dim lngApproxAmount As Long
                 If Type.Trim = "CA" Then
                     lstrTemplate = lstrTemplate.Replace("[SubHead]", "Based on probable amount in hospital by doctor")
 
                     For Each dr As DataRow In ldtbList.Rows
-                        dlbAmt = PAssBO.GetApproxAmountUptoDate(dr("IP_NO").ToString().Trim(), DateTime.Now, Session("HoCode"))
-                        If dr("PAN_ESTAMOUNT") < dlbAmt And dr("PAC_PAYCASH") = "Y" Then
+                        lngApproxAmount = PAssBO.GetApproxAmountUptoDate(dr("IP_NO").ToString().Trim(), DateTime.Now, Session("HoCode"))
+                        If dr("PAN_ESTAMOUNT") < lngApproxAmount And dr("PAC_PAYCASH") = "Y" Then
                             I += 1
 
                             lSBFields.AppendLine("<tr>")
@@ -77,7 +77,7 @@ Partial Class Assessment_PrintPreview
                             lSBFields.AppendLine("<td  align='left'>" & Server.HtmlEncode(dr("RCC_DESC").ToString()) & "</td>")
                             lSBFields.AppendLine("<td  align='right'>" & dr("PAN_TOTAL") & "</td>")
                             lSBFields.AppendLine("<td  align='right'>" & dr("PAN_ESTAMOUNT") & "</td>")
-                            lSBFields.AppendLine("<td  align='right'>" & dlbAmt & "</td>")
+                            lSBFields.AppendLine("<td  align='right'>" & lngApproxAmount & "</td>")
                             lSBFields.AppendLine("</tr>")
                         End If
                     Next
@@ -86,8 +86,8 @@ Partial Class Assessment_PrintPreview
                     Dim dblApprovalAmount As Double
                     For Each dr As DataRow In ldtbList.Rows
                         dblApprovalAmount = 0.0 : dblApprovalAmount = IIf(IsDBNull(dr("PAN_APPROVALAMT")), 0, dr("PAN_APPROVALAMT"))
-                        dlbAmt = PAssBO.GetApproxAmountUptoDate(dr("IP_NO").ToString().Trim(), DateTime.Now, Session("HoCode"))
-                        If dblApprovalAmount > 0 AndAlso dblApprovalAmount < dlbAmt And dr("PAC_PAYCASH") <> "Y" Then
+                        lngApproxAmount = PAssBO.GetApproxAmountUptoDate(dr("IP_NO").ToString().Trim(), DateTime.Now, Session("HoCode"))
+                        If dblApprovalAmount > 0 AndAlso dblApprovalAmount < lngApproxAmount And dr("PAC_PAYCASH") <> "Y" Then
                             I += 1
                             lSBFields.AppendLine("<tr>")
                             lSBFields.AppendLine("<td  align='left'>" & I & "</td>")
@@ -99,7 +99,7 @@ Partial Class Assessment_PrintPreview
                             lSBFields.AppendLine("<td  align='left'>" & Server.HtmlEncode(dr("RCC_DESC").ToString()) & "</td>")
                             lSBFields.AppendLine("<td  align='right'>" & dr("PAN_TOTAL") & "</td>")
                             lSBFields.AppendLine("<td  align='right'>" & dr("PAN_APPROVALAMT") & "</td>")
-                            lSBFields.AppendLine("<td  align='right'>" & dlbAmt & "</td>")
+                            lSBFields.AppendLine("<td  align='right'>" & lngApproxAmount & "</td>")
                             lSBFields.AppendLine("</tr>")
                         End If
                     Next

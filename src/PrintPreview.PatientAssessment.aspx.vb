@@ -156,29 +156,29 @@ Partial Class Assessment_PrintPreview
                     layouttxt.AppendLine("</tr>")
                     objSurgDto = objPADto.AssSurgeryDtoList
                     Dim iCount As Integer = 1
-                    For Each explanation As AssessmentSurgeryDto In objSurgDto
-                        SurgeryTotalAnes = SurgeryTotalAnes + explanation.AnesthesiaCharge
+                    For Each surgery As AssessmentSurgeryDto In objSurgDto
+                        SurgeryTotalAnes = SurgeryTotalAnes + surgery.AnesthesiaCharge
                         ' The Surgery Amount line in the estimate sums SurgeryBalenceAmount. Each
                         ' surgery row shows TotalAmount instead, so the estimate figure need not
                         ' equal the sum of the listed rows.
-                        SurgeryTotalAmount = SurgeryTotalAmount + explanation.SurgeryBalenceAmount
-                        SurgeryTotalTheatre = SurgeryTotalTheatre + explanation.TheatreCharge
+                        SurgeryTotalAmount = SurgeryTotalAmount + surgery.SurgeryBalenceAmount
+                        SurgeryTotalTheatre = SurgeryTotalTheatre + surgery.TheatreCharge
                         ' A blank spacer row is emitted before each surgery row.
                         layouttxt.AppendLine("<tr ><td style='width:5px;'></td><td colspan='3' style='margin-left:-37px;' class='TableData'></td><td>&nbsp;</td></tr>")
                         layouttxt.AppendLine("<tr>")
                         layouttxt.AppendLine("<td class='TableData'>" & iCount & "</td>")
                         ' With a custom format, "/" is the culture's date separator.
                         ' InvariantCulture keeps it as "/" whatever the server's culture is.
-                        layouttxt.AppendLine("<td class='TableData' >" & explanation.AssSurgeryExptDate.Date.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "</td>")
+                        layouttxt.AppendLine("<td class='TableData' >" & surgery.AssSurgeryExptDate.Date.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "</td>")
                         ' ProperCase is applied before encoding, e.g. "TOTAL KNEE REPLACEMENT"
                         ' becomes "Total Knee Replacement".
-                        layouttxt.AppendLine("<td class='TableData' style='white-space:normal;' >" & HttpUtility.HtmlEncode(StrConv(explanation.SurgeryDesc.ToString, VbStrConv.ProperCase)) & "</td>")
+                        layouttxt.AppendLine("<td class='TableData' style='white-space:normal;' >" & HttpUtility.HtmlEncode(StrConv(surgery.SurgeryDesc.ToString, VbStrConv.ProperCase)) & "</td>")
                         ' "Dr." is always prefixed, even when SurgName is empty.
-                        layouttxt.AppendLine("<td class='TableData' style='white-space:normal;' >Dr." & HttpUtility.HtmlEncode(StrConv(explanation.SurgName, VbStrConv.ProperCase)) & "</td>")
+                        layouttxt.AppendLine("<td class='TableData' style='white-space:normal;' >Dr." & HttpUtility.HtmlEncode(StrConv(surgery.SurgName, VbStrConv.ProperCase)) & "</td>")
 
-                        layouttxt.AppendLine("<td class='TableData' style='white-space:normal;' >" & HttpUtility.HtmlEncode(StrConv(explanation.AnathesiaType.ToString, VbStrConv.ProperCase)) & "</td>")
+                        layouttxt.AppendLine("<td class='TableData' style='white-space:normal;' >" & HttpUtility.HtmlEncode(StrConv(surgery.AnathesiaType.ToString, VbStrConv.ProperCase)) & "</td>")
 
-                        layouttxt.AppendLine("<td class='TableData' align='right' >" & Format(Val(explanation.TotalAmount), "0.00") & "</td>")
+                        layouttxt.AppendLine("<td class='TableData' align='right' >" & Format(Val(surgery.TotalAmount), "0.00") & "</td>")
                         layouttxt.AppendLine("</tr>")
                         iCount = iCount + 1
                     Next
@@ -197,12 +197,12 @@ Partial Class Assessment_PrintPreview
                     objInvestDto = objPADto.AssInvestDtoList
                     Dim iCount As Integer = 1
                     ' Numbering starts at 1 for each table.
-                    For Each explanation As AssessmentInvestigationDto In objInvestDto
+                    For Each investigation As AssessmentInvestigationDto In objInvestDto
 
                         layouttxt.AppendLine("<tr>")
                         layouttxt.AppendLine("<td class='TableData'>" & iCount & "</td>")
-                        layouttxt.AppendLine("<td class='TableData'style='white-space:normal;'>" & HttpUtility.HtmlEncode(StrConv(explanation.InvestigationDesc.ToString, VbStrConv.ProperCase)) & "</td>")
-                        layouttxt.AppendLine("<td class='TableData' align='right'  >" & Format(Val(explanation.TotalAmount), "0.00") & "</td>")
+                        layouttxt.AppendLine("<td class='TableData'style='white-space:normal;'>" & HttpUtility.HtmlEncode(StrConv(investigation.InvestigationDesc.ToString, VbStrConv.ProperCase)) & "</td>")
+                        layouttxt.AppendLine("<td class='TableData' align='right'  >" & Format(Val(investigation.TotalAmount), "0.00") & "</td>")
                         layouttxt.AppendLine("</tr>")
                         iCount = iCount + 1
                     Next
@@ -375,14 +375,14 @@ Partial Class Assessment_PrintPreview
                     layouttxt.AppendLine("</tr>")
                     objRoomDto = objPADto.AssRoomDtoList
                     Dim iCount As Integer = 1
-                    For Each explanation As AssessmentRoomsDto In objRoomDto
+                    For Each room As AssessmentRoomsDto In objRoomDto
 
                         layouttxt.AppendLine("<tr>")
                         layouttxt.AppendLine("<td class='TableData'>" & iCount & "</td>")
-                        layouttxt.AppendLine("<td class='TableData'style='white-space:normal;'>" & HttpUtility.HtmlEncode(StrConv(explanation.AssessmentRoomDet.ToString, VbStrConv.ProperCase)) & "</td>")
+                        layouttxt.AppendLine("<td class='TableData'style='white-space:normal;'>" & HttpUtility.HtmlEncode(StrConv(room.AssessmentRoomDet.ToString, VbStrConv.ProperCase)) & "</td>")
                         ' Days are printed as stored, without formatting.
-                        layouttxt.AppendLine("<td class='TableData' align='right' >" & explanation.AssessmentRoomDays & "</td>")
-                        layouttxt.AppendLine("<td class='TableData' align='right'  >" & Format(Val(explanation.TotalAmount), "0.00") & "</td>")
+                        layouttxt.AppendLine("<td class='TableData' align='right' >" & room.AssessmentRoomDays & "</td>")
+                        layouttxt.AppendLine("<td class='TableData' align='right'  >" & Format(Val(room.TotalAmount), "0.00") & "</td>")
                         layouttxt.AppendLine("</tr>")
                         iCount = iCount + 1
                     Next
