@@ -22,7 +22,6 @@ Partial Class Assessment_PrintPreview
         Dim str As String = ""
         Dim objGenFun As New GenFunction
         Dim objBLLAssmnt As New PAssessmentBLL
-        Dim objDTOAssmnt As New PAssessmentDto
         Dim objCriteria As New Criteria
         Dim objDTOHosp As New HospitalDto
         Dim objBLLHosp As New HospitalBLL
@@ -54,13 +53,13 @@ Partial Class Assessment_PrintPreview
             If dtIpDetails.Rows.Count > 0 Then
                 If Not IsDBNull(dtIpDetails.Rows(0)("IPD_FROM")) Then
                     ' Dates print as day/month/year. A null date blanks the placeholder.
-                    str = str.Replace("[AdmnDate]", New GenFunction().GetDateString(dtIpDetails.Rows(0)("IPD_FROM"), "dd/MM/yyyy"))
+                    str = str.Replace("[AdmnDate]", objGenFun.GetDateString(dtIpDetails.Rows(0)("IPD_FROM"), "dd/MM/yyyy"))
                 Else
                     str = str.Replace("[AdmnDate]", "")
                 End If
 
                 If Not IsDBNull(dtIpDetails.Rows(0)("IPD_UPTO")) Then
-                    str = str.Replace("[UptoDate]", New GenFunction().GetDateString(dtIpDetails.Rows(0)("IPD_UPTO"), "dd/MM/yyyy"))
+                    str = str.Replace("[UptoDate]", objGenFun.GetDateString(dtIpDetails.Rows(0)("IPD_UPTO"), "dd/MM/yyyy"))
                 Else
                     str = str.Replace("[UptoDate]", "")
                 End If
@@ -224,7 +223,7 @@ Partial Class Assessment_PrintPreview
 
                         Dim ItemDate As String = ""
                         If Not IsDBNull(sdtRowCat("BMD_DATE")) Then
-                            ItemDate = New GenFunction().GetDateString(sdtRowCat("BMD_DATE"), "dd/MM/yyyy")
+                            ItemDate = objGenFun.GetDateString(sdtRowCat("BMD_DATE"), "dd/MM/yyyy")
                         End If
                         builder.Append("<td style='width: 10%;'><div style='font-weight: lighter;text-align:left; '>")
                         builder.Append(ItemDate)
@@ -266,7 +265,6 @@ Partial Class Assessment_PrintPreview
                             builder.Append(FormatNumber(iDisAmt, Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.True))
                             builder.Append("</td>")
                         End If
-                        iNetAmt = 0
                         iNetAmt = iAmt - iDisAmt
                         builder.Append("<td style='text-align: right;font-weight: lighter;'>")
                         builder.Append(FormatNumber(iNetAmt, Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.True))
@@ -358,7 +356,7 @@ Partial Class Assessment_PrintPreview
 
                             Dim sCustDate As String = ""
                             If Not IsDBNull(sdtRowCust1("BMD_DATE")) Then
-                                sCustDate = New GenFunction().GetDateString(sdtRowCust1("BMD_DATE"), "dd/MM/yyyy")
+                                sCustDate = objGenFun.GetDateString(sdtRowCust1("BMD_DATE"), "dd/MM/yyyy")
                             End If
                             builder.Append("<td style='width: 10%;'><div style='font-weight: lighter;text-align:left; '>")
                             builder.Append(sCustDate)
@@ -399,7 +397,6 @@ Partial Class Assessment_PrintPreview
                                 builder.Append(FormatNumber(iDiscAmt, Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.True))
                                 builder.Append("</td>")
                             End If
-                            iCustNet = 0
                             iCustNet = iGrosamt - iDiscAmt
                             builder.Append("<td style='text-align: right;font-weight: lighter;'>")
                             builder.Append(FormatNumber(iCustNet, Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.True))

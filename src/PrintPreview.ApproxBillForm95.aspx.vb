@@ -16,8 +16,6 @@ Partial Class Assessment_PrintPreview
         Dim strTemplate As String = ""
         Dim nfunction As New GenFunction
         Dim PatientAssessmentBll As New PAssessmentBLL
-        Dim assessmentDto As New PAssessmentDto
-        Dim searchCriteria As New Criteria
         Try
             nfunction.CheckSession()
             ' sets display style none 
@@ -47,13 +45,13 @@ Partial Class Assessment_PrintPreview
             If DtpatentDt.Rows.Count > 0 Then
                 If Not IsDBNull(DtpatentDt.Rows(0).Item("IPD_FROM")) Then
                     ' Dates are printed as dd/MM/yyyy, and a null date prints as blank.
-                    strTemplate = strTemplate.Replace("[AdmnDate]", New GenFunction().GetDateString(CDate(DtpatentDt.Rows(0).Item("IPD_FROM")), "dd/MM/yyyy"))
+                    strTemplate = strTemplate.Replace("[AdmnDate]", nfunction.GetDateString(CDate(DtpatentDt.Rows(0).Item("IPD_FROM")), "dd/MM/yyyy"))
 
                 Else
                     strTemplate = strTemplate.Replace("[AdmnDate]", "")
                 End If
                 If Not IsDBNull(DtpatentDt.Rows(0).Item("IPD_UPTO")) Then
-                    strTemplate = strTemplate.Replace("[UptoDate]", New GenFunction().GetDateString(CDate(DtpatentDt.Rows(0).Item("IPD_UPTO")), "dd/MM/yyyy"))
+                    strTemplate = strTemplate.Replace("[UptoDate]", nfunction.GetDateString(CDate(DtpatentDt.Rows(0).Item("IPD_UPTO")), "dd/MM/yyyy"))
                 Else
                     strTemplate = strTemplate.Replace("[UptoDate]", "")
                 End If
@@ -244,7 +242,7 @@ Partial Class Assessment_PrintPreview
                         strResultTable.Append("</div></td>")
                         Dim _Date As String = ""
                         If Not IsDBNull(drVItm.Item("BMD_DATE")) Then
-                            _Date = New GenFunction().GetDateString(CDate(drVItm.Item("BMD_DATE")), "dd/MM/yyyy")
+                            _Date = nfunction.GetDateString(CDate(drVItm.Item("BMD_DATE")), "dd/MM/yyyy")
 
                         End If
                         strResultTable.Append("<td style='width: 10%;'><div style='font-weight: lighter;text-align:left; '>")
@@ -288,7 +286,6 @@ Partial Class Assessment_PrintPreview
                             strResultTable.Append("</td>")
 
                         End If
-                        _netamnount = 0
                         _netamnount = _amount - _disacmount
                         strResultTable.Append("<td style='text-align: right;font-weight: lighter;'>")
                         strResultTable.Append(FormatNumber(_netamnount, 2, , , True))
@@ -386,7 +383,7 @@ Partial Class Assessment_PrintPreview
 
                             Dim _Date As String = ""
                             If Not IsDBNull(drVItm.Item("BMD_DATE")) Then
-                                _Date = New GenFunction().GetDateString(CDate(drVItm.Item("BMD_DATE")), "dd/MM/yyyy")
+                                _Date = nfunction.GetDateString(CDate(drVItm.Item("BMD_DATE")), "dd/MM/yyyy")
 
                             End If
                             strResultTable.Append("<td style='width: 10%;'><div style='font-weight: lighter;text-align:left; '>")
@@ -427,7 +424,6 @@ Partial Class Assessment_PrintPreview
                                 strResultTable.Append(FormatNumber(_disacmount, 2, , , True))
                                 strResultTable.Append("</td>")
                             End If
-                            _netamnount = 0
                             _netamnount = _amount - _disacmount
                             strResultTable.Append("<td style='text-align: right;font-weight: lighter;'>")
                             strResultTable.Append(FormatNumber(_netamnount, 2, , , True))

@@ -14,7 +14,6 @@ Partial Public Class Assessment_PrintPreview
         Dim html As String = ""
         Dim gfun As New GenFunction
         Dim assessmentBll As New PAssessmentBLL
-        Dim assessmentDto As New PAssessmentDto
         Dim criteria As New Criteria
         Dim hospitalDto As New HospitalDto()
         Dim hospitalBll As New HospitalBLL()
@@ -43,12 +42,12 @@ Partial Public Class Assessment_PrintPreview
             ' replaced and stay in the page as written in the template.
             If DtInpatients.Rows.Count > 0 Then
                 If Not IsDBNull(DtInpatients.Rows(0)("IPD_FROM")) Then
-                    html = html.Replace("[AdmnDate]", New GenFunction().GetDateString(DtInpatients.Rows(0)("IPD_FROM"), "dd/MM/yyyy"))
+                    html = html.Replace("[AdmnDate]", gfun.GetDateString(DtInpatients.Rows(0)("IPD_FROM"), "dd/MM/yyyy"))
                 Else
                     html = html.Replace("[AdmnDate]", "")
                 End If
                 If Not IsDBNull(DtInpatients.Rows(0)("IPD_UPTO")) Then
-                    html = html.Replace("[UptoDate]", New GenFunction().GetDateString(DtInpatients.Rows(0)("IPD_UPTO"), "dd/MM/yyyy"))
+                    html = html.Replace("[UptoDate]", gfun.GetDateString(DtInpatients.Rows(0)("IPD_UPTO"), "dd/MM/yyyy"))
                 Else
                     html = html.Replace("[UptoDate]", "")
                 End If

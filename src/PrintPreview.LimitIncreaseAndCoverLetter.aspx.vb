@@ -85,7 +85,7 @@ Partial Class Assessment_PrintPreview
                     lstrTemplate = lstrTemplate.Replace("[SubHead]", "Based on probable amount in hospital by corporate or insurance approval Amount")
                     Dim dblApprovalAmount As Double
                     For Each dr As DataRow In ldtbList.Rows
-                        dblApprovalAmount = 0.0 : dblApprovalAmount = IIf(IsDBNull(dr("PAN_APPROVALAMT")), 0, dr("PAN_APPROVALAMT"))
+                        dblApprovalAmount = IIf(IsDBNull(dr("PAN_APPROVALAMT")), 0, dr("PAN_APPROVALAMT"))
                         lngApproxAmount = PAssBO.GetApproxAmountUptoDate(dr("IP_NO").ToString().Trim(), DateTime.Now, Session("HoCode"))
                         If dblApprovalAmount > 0 AndAlso dblApprovalAmount < lngApproxAmount And dr("PAC_PAYCASH") <> "Y" Then
                             I += 1
@@ -200,9 +200,6 @@ Partial Class Assessment_PrintPreview
         Dim PAssDto As PAssessmentDto = New PAssessmentDto
         Dim criteria As New Criteria
         Dim lstrTemplate As String = ""
-        Dim ldtbList As DataTable = New DataTable
-        Dim lSBFields As StringBuilder = New StringBuilder
-        lSBFields.Append("")
         Try
             oFunction.CheckSession()
             Dim mstrHtmlFolderPath As String = Server.MapPath("~") & "\html\"

@@ -250,7 +250,7 @@ Partial Class Assessment_PrintPreview
                         ' VSD_DATE must hold a date. CDate of a DBNull value throws, which jumps
                         ' to the Catch block, so PrintAreaDiv is never assigned and no part of the
                         ' assessment is shown.
-                        layouttxt.AppendLine("<td class='TableData'  align='left' >" & (New GenFunction).GetDateString(CDate(row("VSD_DATE")), "dd/MM/yyyy") & "</td>")
+                        layouttxt.AppendLine("<td class='TableData'  align='left' >" & gen.GetDateString(CDate(row("VSD_DATE")), "dd/MM/yyyy") & "</td>")
 
                         layouttxt.AppendLine("</tr>")
                     Next

@@ -57,7 +57,6 @@ Partial Public Class Assessment_PrintPreview
     Private Function PatientDetails(ByRef _FileData As String) As Boolean
         Dim PatientDetailsBLL As New PatientBLL
         Dim dtPatDetails As New DataTable
-        Dim NewCriteria As New Criteria
         dtPatDetails = PatientDetailsBLL.GetPatientById(Request("PT_NO"), "", "", "", "")
         If dtPatDetails.Rows.Count > 0 Then
             ' The invariant culture keeps the "/" separators; a culture-specific format could swap
@@ -197,7 +196,7 @@ Partial Public Class Assessment_PrintPreview
                         If drRow("PAN_PNROOMDAYS") < drRow("DateDif") And drRow("PAC_PAYCASH") = "Y" Then
                             intSlNo = intSlNo + 1
                             sbReport.AppendLine("<tr>")
-                            sbReport.AppendLine("<td  align='left'>" & CStr(intSlNo) & "</td>")
+                            sbReport.AppendLine("<td  align='left'>" & intSlNo & "</td>")
                             sbReport.AppendLine("<td  align='left'>" & HtmlText(drRow("PT_NO")) & "</td>")
                             sbReport.AppendLine("<td  align='left'>" & HtmlText(drRow("PTC_PTNAME")) & "</td>")
                             sbReport.AppendLine("<td  align='left'>" & HtmlText(drRow("IP_NO")) & "</td>")
@@ -220,7 +219,7 @@ Partial Public Class Assessment_PrintPreview
                         If dblApprovalDays > 0 And dblApprovalDays < drRow("DateDif") And drRow("PAC_PAYCASH") <> "Y" Then
                             intSlNo = intSlNo + 1
                             sbReport.AppendLine("<tr>")
-                            sbReport.AppendLine("<td  align='left'>" & CStr(intSlNo) & "</td>")
+                            sbReport.AppendLine("<td  align='left'>" & intSlNo & "</td>")
                             sbReport.AppendLine("<td  align='left'>" & HtmlText(drRow("PT_NO")) & "</td>")
                             sbReport.AppendLine("<td  align='left'>" & HtmlText(drRow("PTC_PTNAME")) & "</td>")
                             sbReport.AppendLine("<td  align='left'>" & HtmlText(drRow("IP_NO")) & "</td>")
